@@ -37,8 +37,8 @@ Partial Public Class xmlTOpdf
       LocalStyle("clustered") = Node.getAttribute("clustered")
     End If
     ' A transparent chart strokes the bar outlines instead of filling them.
-    If Node.getAttribute("transparent") Then LocalStyle("transparent") = True Else LocalStyle("transparent") = False
-    If Not Node.getAttribute("grid") Then LocalStyle("grid") = False Else LocalStyle("grid") = True
+    If Node.getAttribute("transparent") <> "" AndAlso Node.getAttribute("transparent") Then LocalStyle("transparent") = True Else LocalStyle("transparent") = False
+    If Not (Node.getAttribute("grid") <> "" AndAlso Node.getAttribute("grid")) Then LocalStyle("grid") = False Else LocalStyle("grid") = True
     Select Case UCase(Node.getAttribute("gridformat"))
       Case "PERCENT"
         LocalStyle("gridformat") = "percent"
@@ -76,12 +76,12 @@ Partial Public Class xmlTOpdf
             Select Case UCase(slice.Name)
               Case "SLICE"
                 LocalStyle("slicecount") = LocalStyle("slicecount") + 1
-                If Not IsNumeric(slice.Text) Then
+                If Not IsNumeric(slice.InnerText) Then
                   ' A non-numeric slice is rewritten as 0 in the node itself. It still counts
                   ' toward slicecount and is later drawn as a zero-height bar.
-                  slice.Text = 0
+                  slice.InnerText = 0
                 Else
-                  If CDbl(slice.Text) > LocalStyle("max") Then LocalStyle("max") = CDbl(slice.Text)
+                  If CDbl(slice.InnerText) > LocalStyle("max") Then LocalStyle("max") = CDbl(slice.InnerText)
                 End If
             End Select
           End If
@@ -166,7 +166,7 @@ Partial Public Class xmlTOpdf
           If slice.NodeType = 1 Then
             Select Case UCase(slice.Name)
               Case "SLICE"
-                If IsNumeric(slice.Text) Then
+                If IsNumeric(slice.InnerText) Then
                   If LocalStyle("clustered") <> 0 Then
                     ' Each bar in a cluster is pulled 4 points further left. With clustered 3 the
                     ' offsets are 0, -4 and -8.
@@ -174,16 +174,16 @@ Partial Public Class xmlTOpdf
                     ' The side and top face is drawn first in the rr/gg/bb colour, then the front
                     ' face in r/g/b over it.
                     PDFLIB.setcolor("both", "rgb", COLORS(LocalStyle("color"))("rr"), COLORS(LocalStyle("color"))("gg"), COLORS(LocalStyle("color"))("bb"), 0.0)
-                    PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text) + LocalStyle("depth"))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text) + LocalStyle("depth"))
+                    PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText) + LocalStyle("depth"))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText) + LocalStyle("depth"))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("depth"))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth"), LocalStyle("current_y"))
                     If LocalStyle("transparent") Then PDFLIB.stroke() Else PDFLIB.fill()
                     PDFLIB.setcolor("both", "rgb", COLORS(LocalStyle("color"))("r"), COLORS(LocalStyle("color"))("g"), COLORS(LocalStyle("color"))("b"), 0.0)
                     PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step"), LocalStyle("current_y"))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("step") + LocalStyle("columnwidth"), LocalStyle("current_y"))
                     If LocalStyle("transparent") Then PDFLIB.stroke() Else PDFLIB.fill()
                     ' A caption is drawn once per cluster, on its last bar, centred across the
@@ -205,16 +205,16 @@ Partial Public Class xmlTOpdf
                     If LocalStyle("color") = COLORS.Count Then LocalStyle("color") = 0
                   Else
                     PDFLIB.setcolor("both", "rgb", COLORS(LocalStyle("color"))("rr"), COLORS(LocalStyle("color"))("gg"), COLORS(LocalStyle("color"))("bb"), 0.0)
-                    PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w, LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text) + LocalStyle("depth"))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text) + LocalStyle("depth"))
+                    PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w, LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText) + LocalStyle("depth"))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText) + LocalStyle("depth"))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth") + LocalStyle("depth"), LocalStyle("current_y") + LocalStyle("depth"))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth"), LocalStyle("current_y"))
                     If LocalStyle("transparent") Then PDFLIB.stroke() Else PDFLIB.fill()
                     PDFLIB.setcolor("both", "rgb", COLORS(LocalStyle("color"))("r"), COLORS(LocalStyle("color"))("g"), COLORS(LocalStyle("color"))("b"), 0.0)
                     PDFLIB.moveto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w, LocalStyle("current_y"))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w, LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
-                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.Text))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w, LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
+                    PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth"), LocalStyle("current_y") + LocalStyle("height") * SafeDivide(LocalStyle("temp"), slice.InnerText))
                     PDFLIB.lineto(LocalStyle("current_x") + 4 + (LocalStyle("spacing") + LocalStyle("columnwidth")) * w + LocalStyle("columnwidth"), LocalStyle("current_y"))
                     If LocalStyle("transparent") Then PDFLIB.stroke() Else PDFLIB.fill()
                     If IsNull(slice.getAttribute("name")) Then LocalStyle("text") = "" Else LocalStyle("text") = slice.getAttribute("name")

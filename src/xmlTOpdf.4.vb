@@ -24,6 +24,8 @@ Partial Public Class xmlTOpdf
         else
             a("source")=node.getAttribute("source")
         end if
+        a("width")=0
+        a("height")=0
      
         
        select case UCase(Node.getAttribute("align"))

@@ -16,9 +16,9 @@ Partial Public Class xmlTOpdf
         ' pwidth is a percentage of the width between the margins. For example, page 600, margin
         ' 50 and pwidth 50 give (600 - 100) * 50 / 100 = 250.
         If Not IsNumeric(Node.getAttribute("pwidth")) Then params2("width") = Params("pagewidth") - (Params("pagemargin") * 2) Else params2("width") = CInt(((Params("pagewidth") - (Params("pagemargin") * 2)) * Node.getAttribute("pwidth")) / 100)
-        If (Node.getAttribute("transparent")) Then params2("transparent") = True Else params2("transparent") = False
-        If Not (Node.getAttribute("grid")) Then params2("grid") = False Else params2("grid") = True
-        If Not (Node.getAttribute("plot")) Then params2("plot") = False Else params2("plot") = True
+        If Node.getAttribute("transparent") <> "" AndAlso Node.getAttribute("transparent") Then params2("transparent") = True Else params2("transparent") = False
+        If Not (Node.getAttribute("grid") <> "" AndAlso Node.getAttribute("grid")) Then params2("grid") = False Else params2("grid") = True
+        If Not (Node.getAttribute("plot") <> "" AndAlso Node.getAttribute("plot")) Then params2("plot") = False Else params2("plot") = True
         Select Case UCase(Node.getAttribute("gridformat"))
             Case "PERCENT" : params2("gridformat") = "percent"
             Case "CURRENCY" : params2("gridformat") = "currency"
@@ -42,6 +42,7 @@ Partial Public Class xmlTOpdf
             Exit Sub
         End If
         params2("pointcount") = 0
+        params2("slicecount") = 0
         params2("i") = 10
         params2("linecount") = CInt(SafeDivide(params2("i"), params2("height")))
         params2("max") = 0
@@ -59,12 +60,12 @@ Partial Public Class xmlTOpdf
                                 Select Case UCase(a_node.Name)
                                     Case "PLOTPOINT"
                                         params2("pointcount") += 1
-                                        If Not IsNumeric(a_node.Text) Then
+                                        If Not IsNumeric(a_node.InnerText) Then
                                             ' Non-numeric values are overwritten in the node
                                             ' itself, so the later passes plot them as 0.
-                                            a_node.Text = 0
-                                        ElseIf CDbl(a_node.Text) > params2("max") Then
-                                            params2("max") = CDbl(a_node.Text)
+                                            a_node.InnerText = 0
+                                        ElseIf CDbl(a_node.InnerText) > params2("max") Then
+                                            params2("max") = CDbl(a_node.InnerText)
                                         End If
                                 End Select
                             End If
@@ -144,7 +145,7 @@ Partial Public Class xmlTOpdf
                                     Case "PLOTPOINT"
                                         ' Scales the point against the top gridline value to get
                                         ' its y position.
-                                        plotline(j) = params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.Text))
+                                        plotline(j) = params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.InnerText))
                                         If params2("depth") <> 0 Then
                                             If j = 0 Then
                                                 PDFLIB.setcolor("both", "rgb", COLORS(params2("color"))("rr"), COLORS(params2("color"))("gg"), COLORS(params2("color"))("bb"), 0.0)
@@ -153,9 +154,9 @@ Partial Public Class xmlTOpdf
                                                 ' width depth, shifted down by depth/2. It is
                                                 ' stroked before the main line so the line lies on
                                                 ' top.
-                                                PDFLIB.moveto(params2("current_x") + 4 + (params2("spacing") * j), params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.Text)) - (params2("depth") / 2))
+                                                PDFLIB.moveto(params2("current_x") + 4 + (params2("spacing") * j), params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.InnerText)) - (params2("depth") / 2))
                                             Else
-                                                PDFLIB.lineto(params2("current_x") + 4 + (params2("spacing") * j), params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.Text)) - (params2("depth") / 2))
+                                                PDFLIB.lineto(params2("current_x") + 4 + (params2("spacing") * j), params2("current_y") + (params2("height") * SafeDivide(params2("temp"), a_node.InnerText)) - (params2("depth") / 2))
                                             End If
                                         End If
                                 End Select

@@ -54,7 +54,7 @@ Partial Public Class xmlTOpdf
         End If
 
         ' A true transparent attribute strokes slice outlines; otherwise slices are filled.
-        If Node.getAttribute("transparent") Then
+        If Node.getAttribute("transparent") <> "" AndAlso Node.getAttribute("transparent") Then
             chart("transparent") = True
         Else
             chart("transparent") = False
@@ -65,7 +65,7 @@ Partial Public Class xmlTOpdf
                 chart("current_x") = Params.Item("current_x") + Params.Item("pagewidth") - Params.Item("pagemargin") - (chart("tilt") * chart("width") / 2)
             Case "CENTER"
                 chart("current_x") = Params.Item("current_x") + Params.Item("pagewidth") / 2
-            Case "LEFT"
+            Case Else
                 chart("current_x") = Params.Item("current_x") + Params.Item("pagemargin") + (chart("tilt") * chart("width") / 2)
         End Select
 
@@ -99,10 +99,10 @@ Partial Public Class xmlTOpdf
                             Case "SLICE"
                                 chart("slicecount") = chart("slicecount") + 1
 
-                                If Not IsNumeric(child.Text) Then
-                                    child.Text = 0
+                                If Not IsNumeric(child.InnerText) Then
+                                    child.InnerText = 0
                                 Else
-                                    chart("total") = CDbl(chart("total")) + CDbl(child.Text)
+                                    chart("total") = CDbl(chart("total")) + CDbl(child.InnerText)
 
                                 End If
                         End Select
@@ -125,10 +125,10 @@ Partial Public Class xmlTOpdf
 
                             Select Case UCase(child.Name)
                                 Case "SLICE"
-                                    If IsNumeric(child.Text) Then
+                                    If IsNumeric(child.InnerText) Then
                                         ' Zero slices draw nothing and use no colour.
-                                        If CDbl(child.Text) <> 0 Then
-                                            chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.Text)) * 360
+                                        If CDbl(child.InnerText) <> 0 Then
+                                            chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
                                             '
                                             PDFLIB.setcolor("both", "rgb", COLORS(chart("color"))("rr"), COLORS(chart("color"))("gg"), COLORS(chart("color"))("bb"), 0)
                                             PDFLIB.arc(chart("current_x"), chart("tilt") * (chart("current_y") - current_index), chart("tilt") * ((chart("width") / 2)), chart("temp"), chart("arcindex"))
@@ -165,9 +165,9 @@ Partial Public Class xmlTOpdf
 
                         Select Case UCase(child.Name)
                             Case "SLICE"
-                                If IsNumeric(child.Text) Then
-                                    If CDbl(child.Text) <> 0 Then
-                                        chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.Text)) * 360
+                                If IsNumeric(child.InnerText) Then
+                                    If CDbl(child.InnerText) <> 0 Then
+                                        chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
                                         ' The top face uses the r/g/b keys, while the depth layers
                                         ' use rr/gg/bb.
                                         PDFLIB.setcolor("both", "rgb", COLORS(chart("color"))("r"), COLORS(chart("color"))("g"), COLORS(chart("color"))("b"), 0)

@@ -62,6 +62,7 @@ Partial Public Class xmlTOpdf
                 Select Case UCase(CurrentChildNode.Name)
                     Case "TR"
                         If CurrentChildNode.getAttribute("header") <> "" AndAlso CurrentChildNode.getAttribute("header") Then
+                            table_params("header").appendChild(CurrentChildNode.cloneNode(True))
                         End If
                         Call create_tablerow(CurrentChildNode, table_params, False)
                         If DRAW = True Then

@@ -162,7 +162,7 @@ Partial Public Class xmlTOpdf
             Params("current_y") = NODE_PARAMS("current_y") - NODE_PARAMS("textheight")
         Else
             If IsNumeric(NODE_PARAMS("chartindex")) Then
-                If COLORS.Contains(CLng(NODE_PARAMS("chartindex"))) Then
+                If CLng(NODE_PARAMS("chartindex")) >= 0 AndAlso CLng(NODE_PARAMS("chartindex")) < COLORS.Count Then
                     PDFLIB.setcolor("fill", "rgb", COLORS(CLng(NODE_PARAMS("chartindex")))("r"), COLORS(CLng(NODE_PARAMS("chartindex")))("g"), COLORS(CLng(NODE_PARAMS("chartindex")))("b"), 0)
                     ' The square's top sits 1 unit below the block top, and its side equals the
                     ' font size.

@@ -55,7 +55,13 @@ Partial Public Class xmlTOpdf
 
         ' load Document
         ' this is the source XML document to be processed
-        XMLDOC.LoadXml(Me.PDFXML)
+        ' XML that does not load gives a report that states the error.
+        Try
+            XMLDOC.LoadXml(Me.PDFXML)
+        Catch ex As XmlException
+            Me.PDFXML = create_error(ex.Message)
+            XMLDOC.LoadXml(Me.PDFXML)
+        End Try
 
         ' get required attributes
         ' this is used to identify the PDF
