@@ -16,6 +16,8 @@ Public Class PDFlib
     Private textX, textY, lineX, lineY As Double
     Private underline, overline, strikeout As Boolean
     Private hasCurrentPoint As Boolean
+    Private layoutKey As String
+    Private layout As List(Of (Text As String, Width As Double, Last As Boolean))
 
     Private ReadOnly images As New List(Of (Data As Byte(), Width As Integer, Height As Integer))
     Private ReadOnly bookmarks As New List(Of (Text As String, Parent As Integer, Page As Integer))
@@ -137,38 +139,49 @@ Public Class PDFlib
     ' not fit; "blind" measures and draws nothing.
     Public Function show_boxed(ByVal text As String, ByVal left As Double, ByVal bottom As Double, ByVal width As Double, ByVal height As Double, ByVal hmode As String, ByVal feature As String) As Integer
         text = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
-        Dim lines As New List(Of (Text As String, Last As Boolean))
-        For Each paragraph In text.Split(vbLf)
-            Dim line As String = Nothing
-            For Each word In paragraph.Split(" "c)
-                If line Is Nothing Then
-                    line = word
-                ElseIf stringwidth(line & " " & word, currentFont, currentSize) > width Then
-                    lines.Add((line, False))
-                    line = word
-                Else
-                    line &= " " & word
-                End If
+        ' create_text grows a box around the same text one point at a time, so the last layout is kept.
+        Dim key As String = String.Join(vbTab, text, currentFont, currentSize, width)
+        If key <> layoutKey Then
+            layoutKey = key
+            layout = New List(Of (Text As String, Width As Double, Last As Boolean))
+            Dim space As Double = stringwidth(" ", currentFont, currentSize)
+            For Each paragraph In text.Split(vbLf)
+                Dim line As String = Nothing
+                Dim lineWidth As Double = 0
+                For Each word In paragraph.Split(" "c)
+                    Dim wordWidth As Double = stringwidth(word, currentFont, currentSize)
+                    If line Is Nothing Then
+                        line = word
+                        lineWidth = wordWidth
+                    ElseIf lineWidth + space + wordWidth > width Then
+                        layout.Add((line, lineWidth, False))
+                        line = word
+                        lineWidth = wordWidth
+                    Else
+                        line &= " " & word
+                        lineWidth += space + wordWidth
+                    End If
+                Next
+                layout.Add((line, lineWidth, True))
             Next
-            lines.Add((line, True))
-        Next
+        End If
+        Dim lines = layout
         Dim count As Integer = CInt(Math.Min(lines.Count, Math.Floor(height / currentSize)))
         Dim used As Integer = 0
         For i = 0 To count - 1
             Dim line = lines(i)
             used += line.Text.Length + 1
             If feature = "blind" Then Continue For
-            Dim lineWidth As Double = stringwidth(line.Text, currentFont, currentSize)
             Dim y As Double = bottom + height - (i + 1) * currentSize
             Select Case LCase(hmode)
                 Case "right"
-                    ShowAt(line.Text, left + width - lineWidth, y, 0)
+                    ShowAt(line.Text, left + width - line.Width, y, 0)
                 Case "center"
-                    ShowAt(line.Text, left + (width - lineWidth) / 2, y, 0)
+                    ShowAt(line.Text, left + (width - line.Width) / 2, y, 0)
                 Case "justify"
                     ' Every line but a paragraph's last is stretched to the box width at its spaces.
                     Dim spaces As Integer = line.Text.Length - line.Text.Replace(" ", "").Length
-                    ShowAt(line.Text, left, y, If(line.Last OrElse spaces = 0, 0, (width - lineWidth) / spaces))
+                    ShowAt(line.Text, left, y, If(line.Last OrElse spaces = 0, 0, (width - line.Width) / spaces))
                 Case Else
                     ShowAt(line.Text, left, y, 0)
             End Select
