@@ -165,11 +165,10 @@ Public Class PDFlib
                 layout.Add((line, lineWidth, True))
             Next
         End If
-        Dim lines = layout
-        Dim count As Integer = CInt(Math.Min(lines.Count, Math.Floor(height / currentSize)))
+        Dim count As Integer = CInt(Math.Min(layout.Count, Math.Floor(height / currentSize)))
         Dim used As Integer = 0
         For i = 0 To count - 1
-            Dim line = lines(i)
+            Dim line = layout(i)
             used += line.Text.Length + 1
             If feature = "blind" Then Continue For
             Dim y As Double = bottom + height - (i + 1) * currentSize
@@ -186,7 +185,7 @@ Public Class PDFlib
                     ShowAt(line.Text, left, y, 0)
             End Select
         Next
-        Return If(count = lines.Count, 0, text.Length - used)
+        Return If(count = layout.Count, 0, text.Length - used)
     End Function
 
     ' Shows text from the baseline point (x, y) with each space widened by wordSpacing, draws the
