@@ -86,6 +86,24 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub Text_EmptyIsSkippedAndLettersBeyondAsciiKeepTheirGlyphsAndWidths()
+        ' Visual Basic reads “ and ” as quotation marks, so they are given by their code.
+        Dim text = "Müller café € – " & ChrW(&H201C) & "quoted" & ChrW(&H201D) & " naïve ½ ©"
+        Using pdf = Render($"<report><text></text><heading/><text>{text}</text><text font=""Times-Italic"">{text}</text></report>")
+            Dim page = pdf.GetPage(1)
+            Dim shown = String.Concat(page.Letters.Select(Function(l) l.Value))
+            For Each font In {Standard14Font.Helvetica, Standard14Font.TimesItalic}
+                Dim at = shown.IndexOf(text, If(font = Standard14Font.Helvetica, 0, shown.IndexOf(text) + 1))
+                Assert.True(at >= 0, $"{text} in {font}")
+                Dim letters = page.Letters.Skip(at).Take(text.Length)
+                Dim metrics = Standard14.GetAdobeFontMetrics(font)
+                Dim width = text.Sum(Function(c) metrics.CharacterMetrics(GlyphList.AdobeGlyphList.UnicodeCodePointToName(AscW(c))).Width.X) * 8 / 1000
+                Assert.Equal(width, letters.Last().EndBaseLine.X - letters.First().StartBaseLine.X, 2)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PageBreak_StartsANewPageUnlessItsValueStillFits()
         Using pdf = Render("<report><text>One</text><pagebreak value=""10""/><text>Still</text><pagebreak/><text>Two</text></report>")
             Assert.Equal(2, pdf.NumberOfPages)

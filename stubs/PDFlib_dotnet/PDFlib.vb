@@ -11,6 +11,7 @@ Public Class PDFlib
 
     Private ReadOnly fontNames As New List(Of String)
     Private ReadOnly fonts As New List(Of PdfDocumentBuilder.AddedFont)
+    Private ReadOnly metrics As New List(Of AdobeFontMetrics)
     Private currentFont As Integer
     Private currentSize As Double
     Private textX, textY, lineX, lineY As Double
@@ -25,8 +26,16 @@ Public Class PDFlib
 #Region "Document and pages"
     ' The document is built in memory; close() finishes it into buffer.
     Public Sub open_file(ByVal filename As String)
-        builder = New PdfDocumentBuilder()
+        builder = New PdfDocumentBuilder(New MemoryStream(), True, PdfWriterType.Default, 1.7, New WinAnsiFontWriter())
     End Sub
+
+    ' PdfPig declares its standard fonts with StandardEncoding; their text here is in WinAnsiEncoding.
+    Private Class WinAnsiFontWriter
+        Inherits TokenWriter
+        Protected Overrides Sub WriteName(ByVal name As NameToken, ByVal outputStream As Stream)
+            MyBase.WriteName(If(name.Equals(NameToken.StandardEncoding), NameToken.WinAnsiEncoding, name), outputStream)
+        End Sub
+    End Class
 
     ' key is Creator, Author, Title, Subject or Keywords.
     Public Sub set_info(ByVal key As String, ByVal value As String)
@@ -99,6 +108,7 @@ Public Class PDFlib
         End If
         fontNames.Add(fontname)
         fonts.Add(builder.AddStandard14Font(standardFont))
+        metrics.Add(Standard14.GetAdobeFontMetrics(standardFont))
         Return fonts.Count - 1
     End Function
 
@@ -108,8 +118,7 @@ Public Class PDFlib
     End Sub
 
     Public Function stringwidth(ByVal text As String, ByVal font As Integer, ByVal fontsize As Double) As Double
-        Dim letters = page.MeasureText(Printable(text), fontsize, New PdfPoint(0, 0), fonts(font))
-        Return If(letters.Count = 0, 0, letters(letters.Count - 1).EndBaseLine.X)
+        Return WinAnsi(text).Sum(Function(code) metrics(font).CharacterMetrics(WinAnsiEncoding.Instance.GetName(code)).Width.X) * fontsize / 1000
     End Function
 
     Public Sub set_text_pos(ByVal x As Double, ByVal y As Double)
@@ -138,7 +147,7 @@ Public Class PDFlib
     ' size high, the first baseline one font size below the top. Returns how many characters did
     ' not fit; "blind" measures and draws nothing.
     Public Function show_boxed(ByVal text As String, ByVal left As Double, ByVal bottom As Double, ByVal width As Double, ByVal height As Double, ByVal hmode As String, ByVal feature As String) As Integer
-        text = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+        text = If(text, "").Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
         ' create_text grows a box around the same text one point at a time, so the last layout is kept.
         Dim key As String = String.Join(vbTab, text, currentFont, currentSize, width)
         If key <> layoutKey Then
@@ -191,11 +200,13 @@ Public Class PDFlib
     ' Shows text from the baseline point (x, y) with each space widened by wordSpacing, draws the
     ' lines that are switched on, and moves the text position to the text's end.
     Private Sub ShowAt(ByVal text As String, ByVal x As Double, ByVal y As Double, ByVal wordSpacing As Double)
-        text = Printable(text)
-        Dim width As Double = stringwidth(text, currentFont, currentSize) + wordSpacing * (text.Length - text.Replace(" ", "").Length)
-        If text <> "" Then
+        Dim codes As Byte() = WinAnsi(text)
+        Dim width As Double = stringwidth(text, currentFont, currentSize) + wordSpacing * codes.Count(Function(code) code = 32)
+        If codes.Length > 0 Then
             Add(New SetWordSpacing(wordSpacing))
-            page.AddText(text, currentSize, New PdfPoint(x, y), fonts(currentFont))
+            ' AddText with no text opens the text object at (x, y) in the font; the codes are shown in it.
+            page.AddText("", currentSize, New PdfPoint(x, y), fonts(currentFont))
+            page.CurrentStream.Operations.Insert(page.CurrentStream.Operations.Count - 1, New ShowText(codes))
         End If
         If underline Then rect(x, y - currentSize * 0.15, width, currentSize * 0.05)
         If overline Then rect(x, y + currentSize * 0.75, width, currentSize * 0.05)
@@ -204,9 +215,13 @@ Public Class PDFlib
         textX = x + width
         textY = y
     End Sub
-    ' Control characters, such as line breaks, have no glyph: they are neither shown nor measured.
-    Private Shared Function Printable(ByVal text As String) As String
-        Return New String(text.Where(Function(c) c >= " "c).ToArray())
+    ' The codes of the text in PDFlib's "winansi", the Windows code page 1252. Nothing is the empty text;
+    ' control characters, such as line breaks, and characters that the code page lacks are neither shown
+    ' nor measured.
+    Private Shared ReadOnly codePage As Text.Encoding = CodePagesEncodingProvider.Instance.GetEncoding(1252, New EncoderReplacementFallback(""), DecoderFallback.ExceptionFallback)
+
+    Private Shared Function WinAnsi(ByVal text As String) As Byte()
+        Return codePage.GetBytes(New String(If(text, "").Where(Function(c) Not Char.IsControl(c)).ToArray()))
     End Function
 #End Region
 
