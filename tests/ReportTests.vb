@@ -92,8 +92,9 @@ Public Class ReportTests
         Using pdf = Render($"<report><text></text><heading/><text>{text}</text><text font=""Times-Italic"">{text}</text></report>")
             Dim page = pdf.GetPage(1)
             Dim shown = String.Concat(page.Letters.Select(Function(l) l.Value))
+            Dim at = -1
             For Each font In {Standard14Font.Helvetica, Standard14Font.TimesItalic}
-                Dim at = shown.IndexOf(text, If(font = Standard14Font.Helvetica, 0, shown.IndexOf(text) + 1))
+                at = shown.IndexOf(text, at + 1)
                 Assert.True(at >= 0, $"{text} in {font}")
                 Dim letters = page.Letters.Skip(at).Take(text.Length)
                 Dim metrics = Standard14.GetAdobeFontMetrics(font)

@@ -215,6 +215,7 @@ Public Class PDFlib
         textX = x + width
         textY = y
     End Sub
+
     ' The codes of the text in PDFlib's "winansi", the Windows code page 1252. Nothing is the empty text;
     ' control characters, such as line breaks, and characters that the code page lacks are neither shown
     ' nor measured.
