@@ -49,7 +49,7 @@ Partial Public Class xmlTOpdf
     Private Sub create_colors()
         ' Each darker triple is 0.2 below the lighter one in every channel.
         create_color(0, 0.9216, 0.8627, 0.4549, 0.7216, 0.6627, 0.2549)
-        create_color(1, 0.7137, 0.702, 0.4471, 0.5137, 0.502, 0.3137)
+        create_color(1, 0.7137, 0.702, 0.4471, 0.5137, 0.502, 0.2471)
         create_color(2, 0.902, 0.902, 0.9804, 0.702, 0.702, 0.7804)
         create_color(3, 0.7686, 0.6118, 0.4, 0.5686, 0.4118, 0.2)
         create_color(4, 0.8118, 0.9216, 0.8863, 0.6118, 0.7216, 0.6863)

@@ -1,7 +1,7 @@
 Partial Public Class xmlTOpdf
   Private Sub create_barchart(ByRef Node As Object, ByRef Params As Dictionary(Of Object, Object), ByRef DRAW As Boolean)
     Dim LocalStyle As New Dictionary(Of Object, Object)
-    Dim w As Long, slice As Object, x As Long
+    Dim w As Long, slice As Object, x As Double
     ' Attributes that are not numeric fall back to defaults: depth 0, height 100, spacing 10,
     ' columnwidth 0 (automatic), clustered 0 (no clusters).
     If Not IsNumeric(Node.getAttribute("depth")) Then
@@ -107,7 +107,7 @@ Partial Public Class xmlTOpdf
         ' the left of the axis.
         Select Case UCase(LocalStyle("gridformat"))
           Case "PERCENT"
-            LocalStyle("text") = FormatPercent(LocalStyle("max"), 0, TriState.True, TriState.False, TriState.UseDefault)
+            LocalStyle("text") = FormatPercent(LocalStyle("max") / 100, 0, TriState.True, TriState.False, TriState.UseDefault)
           Case "CURRENCY"
             LocalStyle("text") = FormatCurrency(LocalStyle("max"), 0, TriState.True, TriState.False, TriState.UseDefault)
           Case "NORMAL"
@@ -131,7 +131,7 @@ Partial Public Class xmlTOpdf
         PDFLIB.moveto(LocalStyle("current_x"), LocalStyle("current_y"))
         PDFLIB.lineto(LocalStyle("current_x"), LocalStyle("current_y") + LocalStyle("height"))
         PDFLIB.stroke()
-        ' The step converts to Long, the loop variable's type. With height 100 and linecount 10,
+        ' With height 100 and linecount 10,
         ' lines fall at 0, 10, ..., 100. The extra linecount/2 in the bound keeps the top line in
         ' the loop.
         For x = 0 To LocalStyle("height") + (LocalStyle("linecount") / 2) Step LocalStyle("height") / LocalStyle("linecount")

@@ -9,7 +9,7 @@ Partial Public Class xmlTOpdf
     ''' reserves vertical space. On return the caller's current_y sits at the chart's bottom edge.
     ''' </summary>
     Private Sub create_linechart(ByRef Node As Object, ByRef Params As Dictionary(Of Object, Object), ByRef DRAW As Boolean)
-        Dim p_node, a_node As Object, p, j As Long, pp As Object
+        Dim p_node, a_node As Object, p As Double, j As Long, pp As Object
         Dim params2 As New Dictionary(Of Object, Object)
         If Not IsNumeric(Node.getAttribute("depth")) Then params2("depth") = 0 Else params2("depth") = Node.getAttribute("depth")
         If Not IsNumeric(Node.getAttribute("height")) Then params2("height") = 100 Else params2("height") = Node.getAttribute("height")
@@ -96,7 +96,7 @@ Partial Public Class xmlTOpdf
         PDFLIB.setcolor("both", "rgb", 0.0, 0.0, 0.0, 0.0)
         PDFLIB.setfont(PDFLIB.findfont("Helvetica", "winansi", 0), 5)
         Select Case UCase(params2("gridformat"))
-            Case "PERCENT" : params2("text") = FormatPercent(params2("max"), 0, TriState.True, TriState.False, TriState.UseDefault)
+            Case "PERCENT" : params2("text") = FormatPercent(params2("max") / 100, 0, TriState.True, TriState.False, TriState.UseDefault)
             Case "CURRENCY" : params2("text") = FormatCurrency(params2("max"), 0, TriState.True, TriState.False, TriState.UseDefault)
             Case "NORMAL" : params2("text") = FormatNumber(params2("max"), 0, TriState.True, TriState.False, TriState.UseDefault)
         End Select
@@ -110,8 +110,7 @@ Partial Public Class xmlTOpdf
         PDFLIB.moveto(params2("current_x"), params2("current_y"))
         PDFLIB.lineto(params2("current_x"), params2("current_y") + params2("height"))
         PDFLIB.stroke()
-        ' p is Long, so the step is rounded to whole points. The bound is padded so that the top
-        ' gridline is still reached.
+        ' The bound is padded so that the top gridline is still reached.
         For p = 0 To params2("height") + (params2("linecount") / 2) Step (params2("height") / params2("linecount"))
             Select Case UCase(params2("gridformat"))
                 Case "PERCENT" : params2("text") = FormatPercent(params2("temp") / 100, 0, TriState.True, TriState.False, TriState.UseDefault)
@@ -160,10 +159,10 @@ Partial Public Class xmlTOpdf
                                             End If
                                         End If
                                 End Select
+                                ' j advances for every child element, so x positions follow the
+                                ' element's position in the series.
+                                j += 1
                             End If
-                            ' j advances for every child node, so x positions follow the child's
-                            ' position in the series.
-                            j += 1
                         Next
                         If params2("depth") <> 0 And j > 0 Then PDFLIB.stroke()
                         j = 0
@@ -221,8 +220,8 @@ Partial Public Class xmlTOpdf
                                             PDFLIB.show_xy(CStr(params2("text")), params2("current_x") + 4 + (params2("spacing") * j) - (PDFLIB.stringwidth(CStr(params2("text")), PDFLIB.findfont("Helvetica", "winansi", 0), 5) / 2), params2("current_y") - 7)
                                         End If
                                 End Select
+                                j += 1
                             End If
-                            j += 1
                         Next
                         p += 1
                         params2("color") += 1

@@ -16,6 +16,12 @@ Public Class ChartTests
             Assert.Equal(80, Paths(page, True, 0.9216, 0.8627, 0.4549).Single().Height, 1)
             Assert.Equal(50, Paths(page, True, 0.7137, 0.702, 0.4471).Single().Height, 1)
         End Using
+        ' A height that the gridline count does not divide still spreads the gridlines over it.
+        Using pdf = Render("<report><barchart grid=""true"" height=""135""><slice>130</slice></barchart></report>")
+            Dim grid = Paths(pdf.GetPage(1), False, 0.7, 0.7, 0.7).Select(Function(l) l.Bottom).OrderBy(Function(y) y).ToList()
+            Assert.Equal(135, grid.Last() - grid.First(), 1)
+            Assert.Equal(grid(13), Paths(pdf.GetPage(1), True, 0.9216, 0.8627, 0.4549).Single().Top, 1)
+        End Using
     End Sub
 
     <Fact>
@@ -34,17 +40,21 @@ Public Class ChartTests
 
     <Fact>
     Public Sub LineChart_NamesTheFirstSeriesPointsAndMarksEveryPoint()
-        Dim xml = "<report><linechart {0}><plotline><plotpoint name=""Jan"">10</plotpoint><plotpoint name=""Feb"">20</plotpoint></plotline>" &
+        Dim xml = "<report><linechart {0}><plotline><plotpoint name=""Jan"">10</plotpoint><!-- next --><plotpoint name=""Feb"">20</plotpoint></plotline>" &
                   "<plotline><plotpoint name=""Mar"">5</plotpoint><plotpoint>15</plotpoint></plotline></linechart></report>"
-        Using pdf = Render(String.Format(xml, "plot=""1"" depth=""2"""))
+        Using pdf = Render(String.Format(xml, "plot=""1"" depth=""2"" grid=""true"" height=""135"""))
             Dim page = pdf.GetPage(1)
             Assert.Contains("Jan", page.Text)
-            Assert.Contains("Feb", page.Text)
+            ' The last point ends the chart, at 587 less the depth; a comment takes no place.
+            Assert.Equal(585, (StartOf(page, "Feb").X + EndOf(page, "Feb").X) / 2, 1)
             Assert.DoesNotContain("Mar", page.Text)
+            Dim grid = Paths(page, False, 0.7, 0.7, 0.7).Select(Function(l) l.Bottom).ToList()
+            Assert.Equal(135, grid.Max() - grid.Min(), 1)
             Assert.Equal(1, Paths(page, False, 0.9216, 0.8627, 0.4549).Count)
-            Dim markers = Paths(page, True, 0.7216, 0.6627, 0.2549).Concat(Paths(page, True, 0.5137, 0.502, 0.3137)).ToList()
+            Dim markers = Paths(page, True, 0.7216, 0.6627, 0.2549).Concat(Paths(page, True, 0.5137, 0.502, 0.2471)).ToList()
             Assert.Equal(4, markers.Count)
             Assert.All(markers, Sub(m) Assert.Equal(4, m.Width, 1))
+            Assert.Equal(585, markers.Max(Function(m) (m.Left + m.Right) / 2), 1)
         End Using
         Using pdf = Render(String.Format(xml, ""))
             Assert.Empty(Paths(pdf.GetPage(1), True, 0.7216, 0.6627, 0.2549))
