@@ -201,7 +201,7 @@ Partial Public Class xmlTOpdf
                     w = w + 1
                     ' The colour restarts with each cluster, so the same position in every cluster
                     ' gets the same colour. It also wraps at COLORS.Count.
-                    If LocalStyle("color") = CStr(LocalStyle("clustered")) Then LocalStyle("color") = 0
+                    If LocalStyle("color") = LocalStyle("clustered") Then LocalStyle("color") = 0
                     If LocalStyle("color") = COLORS.Count Then LocalStyle("color") = 0
                   Else
                     PDFLIB.setcolor("both", "rgb", COLORS(LocalStyle("color"))("rr"), COLORS(LocalStyle("color"))("gg"), COLORS(LocalStyle("color"))("bb"), 0.0)

@@ -14,7 +14,7 @@ Partial Public Class xmlTOpdf
 
         ' The parent's bookmark id must already be stored under its reference, so a parent has to
         ' come before its children; this id is kept under this reference for later children.
-        If DRAW Then PDFBOOKMARKS.Item(NODEPARAMS.Item("reference")) = PDFLIB.add_bookmark(CStr(NODEPARAMS.Item("text")), CInt(PDFBOOKMARKS.Item(NODEPARAMS.Item("parent"))), 1)
+        If DRAW Then PDFBOOKMARKS.Item(NODEPARAMS.Item("reference")) = PDFLIB.add_bookmark(NODEPARAMS.Item("text"), PDFBOOKMARKS.Item(NODEPARAMS.Item("parent")), 1)
 
 
     End Sub
@@ -85,17 +85,17 @@ Partial Public Class xmlTOpdf
                 'TEXT
 
                 PDFLIB.setcolor("both", "rgb", NODEPARAMS.Item("r"), NODEPARAMS.Item("g"), NODEPARAMS.Item("b"), 0)
-                PDFLIB.setfont(PDFLIB.findfont(CStr(NODEPARAMS.Item("font")), "winansi", 0), NODEPARAMS.Item("fontsize"))
+                PDFLIB.setfont(PDFLIB.findfont(NODEPARAMS.Item("font"), "winansi", 0), NODEPARAMS.Item("fontsize"))
 
                 Select Case UCase(NODEPARAMS.Item("textalign"))
                     Case "RIGHT"
                         ' The text box starts fontsize/2 − 1 above the bar bottom; with size 8 it
                         ' spans 3 to 11 inside the 12-point bar.
-                        PDFLIB.show_boxed(CStr(NODEPARAMS.Item("text")), NODEPARAMS.Item("current_x"), NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width") - 4, NODEPARAMS.Item("fontsize"), CStr(NODEPARAMS.Item("textalign")), "")
+                        PDFLIB.show_boxed(NODEPARAMS.Item("text"), NODEPARAMS.Item("current_x"), NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width") - 4, NODEPARAMS.Item("fontsize"), NODEPARAMS.Item("textalign"), "")
                     Case "LEFT"
-                        PDFLIB.show_boxed(CStr(NODEPARAMS.Item("text")), NODEPARAMS.Item("current_x") + 4, NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width") - 4, NODEPARAMS.Item("fontsize"), CStr(NODEPARAMS.Item("textalign")), "")
+                        PDFLIB.show_boxed(NODEPARAMS.Item("text"), NODEPARAMS.Item("current_x") + 4, NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width") - 4, NODEPARAMS.Item("fontsize"), NODEPARAMS.Item("textalign"), "")
                     Case Else
-                        PDFLIB.show_boxed(CStr(NODEPARAMS.Item("text")), NODEPARAMS.Item("current_x"), NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width"), NODEPARAMS.Item("fontsize"), CStr(NODEPARAMS.Item("textalign")), "")
+                        PDFLIB.show_boxed(NODEPARAMS.Item("text"), NODEPARAMS.Item("current_x"), NODEPARAMS.Item("current_y") + (NODEPARAMS.Item("fontsize") / 2) - 1, NODEPARAMS.Item("width"), NODEPARAMS.Item("fontsize"), NODEPARAMS.Item("textalign"), "")
                 End Select
 
                 ' Y moves down to the bar's bottom edge, and x stays where it was.

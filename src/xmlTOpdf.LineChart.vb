@@ -102,10 +102,10 @@ Partial Public Class xmlTOpdf
         End Select
         ' The max label is taken as the widest axis label, and the axis is shifted right by its
         ' width plus 5.
-        params2("current_x") = params2("current_x") + PDFLIB.stringwidth(CStr(params2("text")), PDFLIB.findfont("Helvetica", "winansi", 0), 5) + 5
+        params2("current_x") = params2("current_x") + PDFLIB.stringwidth(params2("text"), PDFLIB.findfont("Helvetica", "winansi", 0), 5) + 5
         ' Leaves room for the 4-point offset of the first point, the shadow depth and a 5-point
         ' gap.
-        params2("width") = params2("width") - PDFLIB.stringwidth(CStr(params2("text")), PDFLIB.findfont("Helvetica", "winansi", 0), 5) - 4 - params2("depth") - 5
+        params2("width") = params2("width") - PDFLIB.stringwidth(params2("text"), PDFLIB.findfont("Helvetica", "winansi", 0), 5) - 4 - params2("depth") - 5
         params2("spacing") = SafeDivide(params2("slicecount") - 1, params2("width"))
         PDFLIB.moveto(params2("current_x"), params2("current_y"))
         PDFLIB.lineto(params2("current_x"), params2("current_y") + params2("height"))
@@ -118,8 +118,8 @@ Partial Public Class xmlTOpdf
                 Case "NORMAL" : params2("text") = FormatNumber(params2("temp"), 0, TriState.True, TriState.False, TriState.UseDefault)
             End Select
             PDFLIB.setcolor("both", "rgb", 0.0, 0.0, 0.0, 0.0)
-            PDFLIB.set_text_pos(params2("current_x") - (PDFLIB.stringwidth(CStr(params2("text")), PDFLIB.findfont("Helvetica", "winansi", 0), 5) + 5), params2("current_y") + p - 2)
-            PDFLIB.show(CStr(params2("text")))
+            PDFLIB.set_text_pos(params2("current_x") - (PDFLIB.stringwidth(params2("text"), PDFLIB.findfont("Helvetica", "winansi", 0), 5) + 5), params2("current_y") + p - 2)
+            PDFLIB.show(params2("text"))
             If params2("grid") Then PDFLIB.setcolor("both", "rgb", 0.7, 0.7, 0.7, 0.0)
             PDFLIB.moveto((params2("current_x") - 2), params2("current_y") + p)
             ' Without grid, only a 4-point black tick is drawn across the axis.
@@ -196,8 +196,6 @@ Partial Public Class xmlTOpdf
         Next
         params2("color") = 0
         p = 0
-        params2("color") = 0
-        p = 0
         ' Point names are drawn only for the first series; Exit For stops after it.
         For Each p_node In Node.childNodes()
             If p_node.NodeType = 1 Then
@@ -212,12 +210,12 @@ Partial Public Class xmlTOpdf
                                             If IsNull(a_node.getAttribute("name")) Then params2("text") = "" Else params2("text") = a_node.getAttribute("name")
                                             ' Names longer than 10 characters become their first 7
                                             ' characters plus "...", 10 characters in all.
-                                            If Len(params2("text")) > 10 Then params2("text") = Mid(CStr(params2("text")), 1, 7) & "..."
+                                            If Len(params2("text")) > 10 Then params2("text") = Mid(params2("text"), 1, 7) & "..."
                                             PDFLIB.setcolor("both", "rgb", 0.0, 0.0, 0.0, 0.0)
                                             PDFLIB.setfont(PDFLIB.findfont("Helvetica", "winansi", 0), 5)
                                             ' Each name is centred under its point, 7 points below
                                             ' the axis.
-                                            PDFLIB.show_xy(CStr(params2("text")), params2("current_x") + 4 + (params2("spacing") * j) - (PDFLIB.stringwidth(CStr(params2("text")), PDFLIB.findfont("Helvetica", "winansi", 0), 5) / 2), params2("current_y") - 7)
+                                            PDFLIB.show_xy(params2("text"), params2("current_x") + 4 + (params2("spacing") * j) - (PDFLIB.stringwidth(params2("text"), PDFLIB.findfont("Helvetica", "winansi", 0), 5) / 2), params2("current_y") - 7)
                                         End If
                                 End Select
                                 j += 1

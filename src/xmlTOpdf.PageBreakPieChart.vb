@@ -28,7 +28,6 @@ Partial Public Class xmlTOpdf
 
     Private Sub create_piechart(ByRef Node As Object, ByRef Params As Dictionary(Of Object, Object), ByRef DRAW As Boolean)
         Dim chart As New Dictionary(Of Object, Object)
-        Dim temp As Object
         Dim child As Object
         Dim current_index As Long
 
@@ -102,7 +101,7 @@ Partial Public Class xmlTOpdf
                                 If Not IsNumeric(child.InnerText) Then
                                     child.InnerText = 0
                                 Else
-                                    chart("total") = CDbl(chart("total")) + CDbl(child.InnerText)
+                                    chart("total") = chart("total") + CDbl(child.InnerText)
 
                                 End If
                         End Select
@@ -128,7 +127,7 @@ Partial Public Class xmlTOpdf
                                     If IsNumeric(child.InnerText) Then
                                         ' Zero slices draw nothing and use no colour.
                                         If CDbl(child.InnerText) <> 0 Then
-                                            chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
+                                            chart("arcindex") = chart("arcindex") + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
                                             '
                                             PDFLIB.setcolor("both", "rgb", COLORS(chart("color"))("rr"), COLORS(chart("color"))("gg"), COLORS(chart("color"))("bb"), 0)
                                             PDFLIB.arc(chart("current_x"), chart("tilt") * (chart("current_y") - current_index), chart("tilt") * ((chart("width") / 2)), chart("temp"), chart("arcindex"))
@@ -167,7 +166,7 @@ Partial Public Class xmlTOpdf
                             Case "SLICE"
                                 If IsNumeric(child.InnerText) Then
                                     If CDbl(child.InnerText) <> 0 Then
-                                        chart("arcindex") = CDbl(chart("arcindex")) + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
+                                        chart("arcindex") = chart("arcindex") + SafeDivide(chart("total"), CDbl(child.InnerText)) * 360
                                         ' The top face uses the r/g/b keys, while the depth layers
                                         ' use rr/gg/bb.
                                         PDFLIB.setcolor("both", "rgb", COLORS(chart("color"))("r"), COLORS(chart("color"))("g"), COLORS(chart("color"))("b"), 0)

@@ -122,7 +122,7 @@ Partial Public Class xmlTOpdf
             NODE_PARAMS("text") = Mid(NODE_PARAMS("text"), 1, 2044) + "..."
         End If
         If NODE_PARAMS("text") IsNot Nothing Then
-            NODE_PARAMS("words") = Split(NODE_PARAMS("text").ToString, " ")
+            NODE_PARAMS("words") = Split(NODE_PARAMS("text"), " ")
         Else
             NODE_PARAMS("words") = ""
         End If
