@@ -72,7 +72,7 @@ Partial Public Class xmlTOpdf
         LocalStyle("max") = 0
         LocalStyle("current_y") = Params("current_y") - LocalStyle("height") - LocalStyle("depth")
         For Each slice In Node.childNodes
-          If slice.NodeType = 1 Then
+          If slice.NodeType = XmlNodeType.Element Then
             Select Case UCase(slice.Name)
               Case "SLICE"
                 LocalStyle("slicecount") = LocalStyle("slicecount") + 1
@@ -163,7 +163,7 @@ Partial Public Class xmlTOpdf
         LocalStyle("color") = 0
         w = 0
         For Each slice In Node.childNodes
-          If slice.NodeType = 1 Then
+          If slice.NodeType = XmlNodeType.Element Then
             Select Case UCase(slice.Name)
               Case "SLICE"
                 If IsNumeric(slice.InnerText) Then

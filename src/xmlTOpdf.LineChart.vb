@@ -50,12 +50,12 @@ Partial Public Class xmlTOpdf
         ' The first pass finds the largest value and the longest series before any scale is
         ' chosen.
         For Each p_node In Node.childNodes
-            If p_node.NodeType = 1 Then
+            If p_node.NodeType = XmlNodeType.Element Then
                 Select Case UCase(p_node.Name)
                     Case "PLOTLINE" 'collect set
                         params2("temp") = 0
                         For Each a_node In p_node.childNodes()
-                            If a_node.NodeType = 1 Then
+                            If a_node.NodeType = XmlNodeType.Element Then
                                 params2("temp") += 1
                                 Select Case UCase(a_node.Name)
                                     Case "PLOTPOINT"
@@ -133,13 +133,13 @@ Partial Public Class xmlTOpdf
         params2("color") = 0
         p = 0
         For Each p_node In Node.childNodes()
-            If p_node.NodeType = 1 Then
+            If p_node.NodeType = XmlNodeType.Element Then
                 Select Case UCase(p_node.Name)
                     Case "PLOTLINE"
                         j = 0
                         Dim plotline As New Dictionary(Of Object, Object)
                         For Each a_node In p_node.childNodes()
-                            If a_node.NodeType = 1 Then
+                            If a_node.NodeType = XmlNodeType.Element Then
                                 Select Case UCase(a_node.Name)
                                     Case "PLOTPOINT"
                                         ' Scales the point against the top gridline value to get
@@ -198,12 +198,12 @@ Partial Public Class xmlTOpdf
         p = 0
         ' Point names are drawn only for the first series; Exit For stops after it.
         For Each p_node In Node.childNodes()
-            If p_node.NodeType = 1 Then
+            If p_node.NodeType = XmlNodeType.Element Then
                 Select Case UCase(p_node.Name)
                     Case "PLOTLINE"
                         j = 0
                         For Each a_node In p_node.childNodes()
-                            If a_node.NodeType = 1 Then
+                            If a_node.NodeType = XmlNodeType.Element Then
                                 Select Case UCase(a_node.Name)
                                     Case "PLOTPOINT"
                                         If p = 0 Then

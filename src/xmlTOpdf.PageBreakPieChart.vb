@@ -91,7 +91,7 @@ Partial Public Class xmlTOpdf
                 ' drawing loops skip it.
                 For Each child In Node.childNodes
 
-                    If child.NodeType = 1 Then
+                    If child.NodeType = XmlNodeType.Element Then
 
 
                         Select Case UCase(child.Name)
@@ -120,7 +120,7 @@ Partial Public Class xmlTOpdf
                     ' entry in every layer.
                     chart("color") = 0 : For Each child In Node.childNodes
 
-                        If child.NodeType = 1 Then
+                        If child.NodeType = XmlNodeType.Element Then
 
                             Select Case UCase(child.Name)
                                 Case "SLICE"
@@ -160,7 +160,7 @@ Partial Public Class xmlTOpdf
 
                 chart("color") = 0 : For Each child In Node.childNodes
 
-                    If child.NodeType = 1 Then
+                    If child.NodeType = XmlNodeType.Element Then
 
                         Select Case UCase(child.Name)
                             Case "SLICE"

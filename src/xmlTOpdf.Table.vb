@@ -58,7 +58,7 @@ Partial Public Class xmlTOpdf
         table_params("header") = Node.cloneNode(False)
         Dim CurrentChildNode As Object
         For Each CurrentChildNode In Node.childNodes
-            If CurrentChildNode.NodeType = 1 Then
+            If CurrentChildNode.NodeType = XmlNodeType.Element Then
                 Select Case UCase(CurrentChildNode.Name)
                     Case "TR"
                         If CurrentChildNode.getAttribute("header") <> "" AndAlso CurrentChildNode.getAttribute("header") Then

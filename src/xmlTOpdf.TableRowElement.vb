@@ -57,7 +57,7 @@ Partial Public Class xmlTOpdf
         ROW_PARAMS("columncount") = 0
         ' Cells are counted first so that cells without a pwidth can share the row width.
         For Each Child In Node.childNodes
-            If Child.NodeType = 1 Then
+            If Child.NodeType = XmlNodeType.Element Then
                 Select Case UCase(Child.Name)
                     Case "TD"
                         ROW_PARAMS("columncount") = ROW_PARAMS("columncount") + 1
@@ -65,7 +65,7 @@ Partial Public Class xmlTOpdf
             End If
         Next
         For Each Child In Node.childNodes
-            If Child.NodeType = 1 Then
+            If Child.NodeType = XmlNodeType.Element Then
                 Select Case UCase(Child.Name)
                     Case "TD"
 
@@ -130,7 +130,7 @@ Partial Public Class xmlTOpdf
         ELEMENT_PARAMS("current_y") = Params("current_y")
         ELEMENT_PARAMS("current_x") = Params("current_x")
         For Each Child In Node.childNodes
-            If Child.NodeType = 1 Then
+            If Child.NodeType = XmlNodeType.Element Then
                 Me.parse_node(Child, ELEMENT_PARAMS, DRAW)
             End If
         Next

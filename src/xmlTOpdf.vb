@@ -190,10 +190,10 @@ Partial Public Class xmlTOpdf
 
         'NUMBER OF CHILDREN UNDER ROOT NODE, USE FOR PROGGY BAR
         Me.PDFPARAMS("nodecount") = 0
-        ' Counts only element nodes (NodeType 1), matching the single progress step per element
+        ' Counts only element nodes, matching the single progress step per element
         ' below, so Position ends at Max.
         For Each Node In XMLDOC.DocumentElement.ChildNodes
-            If Node.NodeType = 1 Then
+            If Node.NodeType = XmlNodeType.Element Then
                 Me.PDFPARAMS("nodecount") += 1
             End If
         Next
@@ -206,7 +206,7 @@ Partial Public Class xmlTOpdf
 
         For Each Node In XMLDOC.DocumentElement.ChildNodes
             ' if node type is not "Element Node"skip record, the only XML Nodes parsed are <element> <element>
-            If Node.NodeType = 1 Then
+            If Node.NodeType = XmlNodeType.Element Then
 
                 Select Case UCase(Node.Name)
                     Case "TABLE"
